@@ -138,7 +138,7 @@ Public Class MainForm
             Call .Refresh()
         End With
 
-        qFolTmp = UpdaterUtils.q_AppPth(True) + "temp\"   '末尾は必ず"\"
+        qFolTmp = UpdaterUtils.q_AppPth(True) + "temp" + System.IO.Path.DirectorySeparatorChar   '末尾は必ず区切り文字
         bRet = bUpx_UpdDwl(qFolTmp)
         If bRet Then
             Call UpdaterUtils.a_Sleep(z2TmeSpan)
