@@ -11,7 +11,10 @@ Public Class UpdaterTests
 #Region "Helper"
     Public Sub Dispose() Implements IDisposable.Dispose
         If System.IO.Directory.Exists(q2Dir) Then System.IO.Directory.Delete(q2Dir, True)
-        If GetSetting(q2AppId, "zzz", "upx", "") <> "" Then DeleteSetting(q2AppId)
+        Try
+            DeleteSetting(q2AppId)
+        Catch ex As Exception
+        End Try
     End Sub
 
     Private Function q_App() As String
@@ -29,7 +32,7 @@ Public Class UpdaterTests
         System.IO.Directory.CreateDirectory(qWeb)
         For Each qFil As String In System.IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
             Dim qNam As String = System.IO.Path.GetFileName(qFil)
-            If qNam.StartsWith("AutoUpdater.") Or qNam.StartsWith("System.") Then
+            If qNam.StartsWith("AutoUpdater.") Or qNam.StartsWith("cpy.") Or qNam.StartsWith("HostApp.") Or qNam.StartsWith("System.") Then
                 System.IO.File.Copy(qFil, System.IO.Path.Combine(q_App(), qNam))
             End If
         Next
@@ -52,10 +55,23 @@ Public Class UpdaterTests
         Assert.Equal(qWant, q_Get())
     End Sub
 
-    '終了まで待ち、出力を取る
+    '終了まで待ち（最大60秒）、出力（再起動した HostApp の表示を含む）を取る
     Private Sub a_End(ByVal oPrc As Process)
+        Dim bEnd As Boolean = oPrc.WaitForExit(60000)
+        If Not bEnd Then oPrc.Kill()
+        Assert.True(bEnd)
         q2Out = oPrc.StandardOutput.ReadToEnd()
-        Assert.True(oPrc.WaitForExit(60000))
+    End Sub
+
+    '更新を実行させる
+    Private Sub a_Upd(ByVal qList As String)
+        Dim oPrc As Process = o_Start("1.0", qList)
+        a_Wait("nec")
+        SaveSetting(q2AppId, "zzz", "upx", "upd")
+        a_End(oPrc)
+        Assert.False(System.IO.Directory.Exists(System.IO.Path.Combine(q_App(), "temp")))
+        Assert.Contains("HostApp:", q2Out)
+        Assert.Equal("", q_Get())
     End Sub
 #End Region
 
@@ -75,6 +91,22 @@ Public Class UpdaterTests
         a_End(oPrc)
         Assert.Equal("", q_Get())
         Assert.Equal(qBef, System.IO.Directory.GetFileSystemEntries(q_App()))
+    End Sub
+
+    <Fact>
+    Public Sub UpdCopiesListedFilesRestartsAndClears()
+        a_Upd("1.1" + vbCrLf + "a.txt" + vbCrLf + vbCrLf + "b.txt" + vbCrLf)
+        Assert.Equal("A", System.IO.File.ReadAllText(System.IO.Path.Combine(q_App(), "a.txt")))
+        Assert.Equal("B", System.IO.File.ReadAllText(System.IO.Path.Combine(q_App(), "b.txt")))
+    End Sub
+
+    <Theory>
+    <InlineData("missing.txt")>
+    <InlineData("..\x.txt")>
+    Public Sub UpdWithBadEntryCopiesNothingButRestartsAndClears(ByVal qBad As String)
+        a_Upd("1.1" + vbCrLf + "a.txt" + vbCrLf + qBad)
+        Assert.False(System.IO.File.Exists(System.IO.Path.Combine(q_App(), "a.txt")))
+        Assert.False(System.IO.File.Exists(System.IO.Path.Combine(q_App(), "x.txt")))
     End Sub
 #End Region
 
