@@ -58,7 +58,13 @@ Public Class MainForm
                     Me.Close()
                 End If
             End If
+        Else
+            Me.Close() '既に起動中なので終了
         End If
+    End Sub
+
+    'フォームクローズイベント（更新が終わるまでMutexを持ち続ける）
+    Private Sub MainForm_FormClosed(sender As Object, e As FormClosedEventArgs) Handles MyBase.FormClosed
         UpdaterUtils.b0Dmy = bUpx_AppOne("end")
     End Sub
 
@@ -143,7 +149,7 @@ Public Class MainForm
         If bRet Then
             Call UpdaterUtils.a_Sleep(z2TmeSpan)
             Try
-                qCmd = qFolTmp + " " + UpdaterUtils.q_AppPth(True)
+                qCmd = qUpx_Arg(qFolTmp) + " " + qUpx_Arg(UpdaterUtils.q_AppPth(True))
                 PS1 = System.Diagnostics.Process.Start(UpdaterUtils.q_AppPth(True) + z2ExeCpy, qCmd)
                 With PS1
                     .WaitForExit()                      '終了まで待機します
@@ -229,8 +235,8 @@ Public Class MainForm
 
         Next
 Loop1Exit:
-        '必須
-        bRet = True
+        '必須（<stt>の後に6つ）
+        bRet = (i >= 6)
         Return bRet
     End Function
 
@@ -257,6 +263,12 @@ Loop1Exit:
         bRet = True
 ChkEnd:
         Return bRet
+    End Function
+
+    Private Function qUpx_Arg(ByVal qArg As String) As String
+        'コマンドライン引数として""で囲む（末尾の\が閉じの"を打ち消さないよう\\にする）
+        If qArg.EndsWith("\") Then qArg = qArg + "\"
+        Return """" + qArg + """"
     End Function
 
     Private Function bUpx_InFol(ByVal qFol As String, ByVal qPth As String) As Boolean

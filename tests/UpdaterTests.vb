@@ -1,10 +1,10 @@
 Imports Xunit
 
 '自動更新のテスト：ビルドした AutoUpdater.exe を専用フォルダーに置き、アプリケーションと同じように起動して
-'レジストリの値（AppId\zzz\upx）で応答する。Webフォルダーもテスト毎のローカルフォルダー。
+'レジストリの値（AppId\zzz\upx）で応答する。Webフォルダーもテスト毎のローカルフォルダー（パスに空白を含む）。
 Public Class UpdaterTests
     Implements IDisposable
-    Private ReadOnly q2Dir As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "upxtest", Guid.NewGuid().ToString("N"))
+    Private ReadOnly q2Dir As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "upx test", Guid.NewGuid().ToString("N"))
     Private ReadOnly q2AppId As String = "t" + Guid.NewGuid().ToString("N")
     Private q2Out As String = ""
 
@@ -40,7 +40,7 @@ Public Class UpdaterTests
         System.IO.File.WriteAllText(System.IO.Path.Combine(qWeb, "a.txt"), "A")
         System.IO.File.WriteAllText(System.IO.Path.Combine(qWeb, "b.txt"), "B")
         System.IO.File.WriteAllText(System.IO.Path.Combine(q2Dir, "x.txt"), "X")
-        Dim oInf As New ProcessStartInfo(System.IO.Path.Combine(q_App(), "AutoUpdater.exe"), String.Join(" ", "<stt>", q2AppId, qVer, "HostApp.exe", "Host", qWeb + System.IO.Path.DirectorySeparatorChar, "upx1", "<end>"))
+        Dim oInf As New ProcessStartInfo(System.IO.Path.Combine(q_App(), "AutoUpdater.exe"), String.Join(" ", "<stt>", q2AppId, qVer, "HostApp.exe", "Host", """" + qWeb + System.IO.Path.DirectorySeparatorChar + """", "upx1", "<end>"))
         oInf.UseShellExecute = False
         oInf.RedirectStandardOutput = True
         Return Process.Start(oInf)
@@ -80,6 +80,29 @@ Public Class UpdaterTests
     Public Sub SameVersionAnswersNonAndEnds()
         a_End(o_Start("1.1", "1.1" + vbCrLf + "a.txt"))
         Assert.Equal("non", q_Get())
+    End Sub
+
+    <Fact>
+    Public Sub SecondInstanceClosesWhileFirstHoldsMutex()
+        '先の自動更新（別スレッド）が Mutex を持っている間に起動したフォームは閉じる
+        Dim oGot As New System.Threading.ManualResetEvent(False)
+        Dim oEnd As New System.Threading.ManualResetEvent(False)
+        Dim oThr As New System.Threading.Thread(Sub()
+                                                   Using oMtx As New System.Threading.Mutex(False, "upx1")
+                                                       oMtx.WaitOne()
+                                                       oGot.Set()
+                                                       oEnd.WaitOne()
+                                                       oMtx.ReleaseMutex()
+                                                   End Using
+                                               End Sub)
+        oThr.Start()
+        oGot.WaitOne()
+        Using oFrm As New MainForm
+            oFrm.Show()
+            Assert.False(oFrm.Visible)
+        End Using
+        oEnd.Set()
+        oThr.Join()
     End Sub
 
     <Fact>
