@@ -75,7 +75,7 @@ Public Class UpdaterTests
     End Sub
 #End Region
 
-#Region "Job"
+#Region "MainForm"
     <Fact>
     Public Sub SameVersionAnswersNonAndEnds()
         a_End(o_Start("1.1", "1.1" + vbCrLf + "a.txt"))
@@ -133,7 +133,7 @@ Public Class UpdaterTests
     End Sub
 #End Region
 
-#Region "Rule"
+#Region "UpdaterUtils"
     <Fact>
     Public Sub WebUpxComparesVersionAndListsNamesFromOne()
         Dim nFilS As Integer
